@@ -253,7 +253,7 @@ Public Class _Default
             Response.ClearHeaders()
             Response.Cache.SetCacheability(System.Web.HttpCacheability.Public)
             Response.ContentType = "Application/pdf"
-            Response.AddHeader("Content Length", pdf.Length.ToString())
+            Response.AddHeader("Content-Length", pdf.Length.ToString())
             Response.AddHeader("Content-Disposition", "inline; filename=" & pdf.Name)
             Response.WriteFile(pdf.FullName)
             Response.Flush()
