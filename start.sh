@@ -15,8 +15,8 @@ command -v fastcgi-mono-server4 >/dev/null && command -v nginx >/dev/null ||
 
 [ "$NOBUILD" = 1 ] || dotnet build SiePdvWeb.slnx -v q -nologo >&2
 if [ "$NOSQL" != 1 ]; then
-    [ -f "$RUN/BDPdv.db" ] || set -- src/App_Data/BDPdv.sql
-    mono stubs/SqlSvr/bin/SqlSvr.exe 1433 "$RUN/BDPdv.db" "$@" >"$RUN/sql.log" 2>&1 &
+    SCHEMA=; [ -f "$RUN/BDPdv.db" ] || SCHEMA=src/App_Data/BDPdv.sql
+    mono stubs/SqlSvr/bin/SqlSvr.exe 1433 "$RUN/BDPdv.db" $SCHEMA >"$RUN/sql.log" 2>&1 &
     echo $! >"$RUN/sql.pid"
 fi
 FCGI=$((PORT + 1000))

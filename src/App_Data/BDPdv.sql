@@ -1,4 +1,4 @@
--- Database BDPdv: what the page reads. Written for SQL Server and SQLite alike.
+-- Database BDPdv: what the page reads. Written for SQL Server (batches split by GO) and SQLite alike.
 -- PdvPrm is read by column index (Leer_Prm): keep the columns in this order.
 CREATE TABLE PdvPrm (
     PdvPrm_Cve varchar(4) NOT NULL PRIMARY KEY,
@@ -49,6 +49,7 @@ CREATE TABLE PdvPrm (
     PdvPrm_SisDem varchar(1),
     PdvPrm_FecOpe datetime
 );
+GO
 
 -- Branches: aUrl is the branch's own SQL Server, aPsw the password of its reports.
 CREATE TABLE PdvSuc (
@@ -57,10 +58,12 @@ CREATE TABLE PdvSuc (
     PdvSuc_Url varchar(100),
     PdvSuc_Psw varchar(50)
 );
+GO
 
 CREATE VIEW vwSuc AS
 SELECT PdvSuc_Cve AS aCve, PdvSuc_Des AS aDes, PdvSuc_Url AS aUrl, PdvSuc_Psw AS aPsw
 FROM PdvSuc;
+GO
 
 -- Sales of the day
 CREATE TABLE PdvCdx (

@@ -8,10 +8,13 @@ Module SqlSvr
         Dim intPort As Integer = If(args.Length > 0, CInt(args(0)), 1433)
         cnnDb = New SqliteConnection("Data Source=" & If(args.Length > 1, args(1), "BDPdv.db"))
         cnnDb.Open()
+        ' SQL Server scripts: batches split by GO lines
         For intI As Integer = 2 To args.Length - 1
-            Using cmd As New SqliteCommand(File.ReadAllText(args(intI)), cnnDb)
-                cmd.ExecuteNonQuery()
-            End Using
+            For Each strLote As String In Regex.Split(File.ReadAllText(args(intI)), "^GO\s*$", RegexOptions.Multiline)
+                Using cmd As New SqliteCommand(strLote, cnnDb)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
         Next
 
         Dim lisSvr As New TcpListener(IPAddress.Loopback, intPort)
@@ -50,10 +53,6 @@ Module SqlSvr
                         Case &H1
                             Dim intHdr As Integer = BitConverter.ToInt32(bytMsg, 0)
                             Enviar(stm, Ejecutar(Encoding.Unicode.GetString(bytMsg, intHdr, bytMsg.Length - intHdr)))
-                        Case &H6
-                            Dim w As New BinaryWriter(New MemoryStream)
-                            Done(w, &H20, 0)
-                            Enviar(stm, CType(w.BaseStream, MemoryStream).ToArray())
                     End Select
                 Loop
             Catch ex As IOException
