@@ -62,6 +62,7 @@ Public Class _Default
                     Beep()
                     lblMsg.Visible = True
                     lblMsg.Text = "No existen sucursales..."
+                    If bolError = True Then lblMsg.Text = "No hay conexión con Servidor..."
                     Exit Sub
                 End If
 
@@ -233,8 +234,9 @@ Public Class _Default
         strDes = Replace(strDes, "   ", "_")
         strDes = Replace(strDes, "  ", "_")
         strDes = Replace(strDes, " ", "_")
-        Dim proc As Process = Process.Start(Server.MapPath("bin\RepPdv.exe"), strRep & " " & strDes & " " & mImpSvr & " " & mstrSvrSql)
-        proc.WaitForExit()
+        Using proc As Process = Process.Start(Server.MapPath("bin\RepPdv.exe"), strRep & " " & strDes & " " & mImpSvr & " " & mstrSvrSql)
+            proc.WaitForExit()
+        End Using
 
         strPDFname = mPathPdf & strRep & "_" & strNom & ".pdf"
 
@@ -570,13 +572,11 @@ Public Class _Default
         Catch ex As Exception
 
         Finally
-            If bolError = False Then
-                cmdPdv.Dispose()
-                dapPdv.Dispose()
-                darPdv.Close()
-                cnnBDPdv.Close()
-                cnnBDPdv.Dispose()
-            End If
+            cmdPdv.Dispose()
+            dapPdv.Dispose()
+            If darPdv IsNot Nothing Then darPdv.Close()
+            cnnBDPdv.Close()
+            cnnBDPdv.Dispose()
 
         End Try
     End Sub
@@ -676,7 +676,7 @@ Public Class _Default
             End If
 
         Catch ex As Exception
-
+            bolError = True
         Finally
             dapSuc.Dispose()
             dasSuc.Dispose()
@@ -728,7 +728,13 @@ Public Class _Default
 
             mDecVentaTotal = decSub + decIva
 
+        Catch ex As SqlException
+            mDecVentaTotal = 0
+            Beep()
+            lblMsg.Visible = True
+            lblMsg.Text = "No hay conexión con Servidor..."
         Catch ex As Exception
+            'Sin ventas: Sum regresa NULL
             mDecVentaTotal = 0
         End Try
     End Sub
