@@ -432,7 +432,7 @@ Public Class _Default
                     Try
                         mintBtn = darPdv.GetInt32(17)
                     Catch ex As Exception
-                        mintBtn = "0"
+                        mintBtn = 0
                     End Try
 
                     Try
