@@ -671,7 +671,6 @@ Public Class _Default
             datSuc = dasSuc.Tables("tabSuc")
 
             If Not dasSuc Is Nothing Then
-                davSuc = New DataView
                 davSuc = dasSuc.Tables("tabSuc").DefaultView
             End If
 
